@@ -53,7 +53,7 @@ Public Module Pomocnik
     Public Function Wyciag(rachunek As String, numer As String, data As String, ParamArray wpisy As String()()) As String
         Dim s As String = ":20:MT940" & vbCrLf & ":25:/PL" & rachunek & vbCrLf & ":28C:" & numer & vbCrLf & ":60F:C" & data & "PLN1000,00" & vbCrLf
         For Each w In wpisy
-            s &= ":61:" & data & Mid(data, 3) & w(0) & w(1) & "S05100001" & w(2) & vbCrLf & ":86:051" & vbCrLf &
+            s &= ":61:" & data & Mid(data, 3) & w(0) & w(1) & "S051" & w(2) & vbCrLf & ":86:051" & vbCrLf &
                  ":86:051~00VE02" & vbCrLf & "~20Faktura " & w(1) & vbCrLf & "~21" & vbCrLf & "~22" & vbCrLf & "~23" & vbCrLf & "~24" & vbCrLf &
                  "~25" & vbCrLf & "~26" & vbCrLf & "~27" & vbCrLf & "~28" & vbCrLf & "~29" & vbCrLf & "~30" & vbCrLf & "~31" & vbCrLf &
                  "~32Jan Kowalski" & vbCrLf & "~33ul. Polna 1" & vbCrLf & "~34051" & vbCrLf & "~38PL12105001616123001100000042" & vbCrLf & "~62Warszawa" & vbCrLf & "~63" & vbCrLf
