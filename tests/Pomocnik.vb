@@ -1,4 +1,3 @@
-Imports System.Threading
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Test helpers: Form1 on a UI thread, answers to its dialogs, MT940 files and the company database.</summary>
