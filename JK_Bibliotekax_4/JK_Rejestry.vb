@@ -5,7 +5,7 @@ Public Module JK_Rejestry
     End Function
 
     Public Function JK_Nazwa_Aplikacji() As String
-        Return If(Reflection.Assembly.GetEntryAssembly(), Reflection.Assembly.GetCallingAssembly()).GetName().Name
+        Return If(Reflection.Assembly.GetEntryAssembly(), Reflection.Assembly.GetExecutingAssembly()).GetName().Name
     End Function
 
     Public Sub Rejestr_Zapisz(Nazwa As String, Wartosc As String, Globalnie As Boolean)

@@ -71,7 +71,7 @@ Public Module JK_Module_Optima
                                          Komunikaty As Boolean, Okno As Object, Zablokuj As Boolean) As Boolean
         Dim firma As String = Combo.Text.Split(";"c)(0)
         Try
-            Login = Aplikacja.Login(Rejestr_Odczytaj_DopiszJakNieMa("Operator Optima", "ADMIN"), Rejestr_Odczytaj_DopiszJakNieMa("Hasło operatora Optima", ""), firma)
+            Login = Aplikacja.Login(Rejestr_Odczytaj("Operator Optima", False), Rejestr_Odczytaj("Hasło operatora Optima", False), firma)
             Return True
         Catch ex As Exception
             Form_Status_Dodaj_Opis("#CBłąd logowania do Optima (" & firma & "): " & ex.Message, False, "", False, False)
