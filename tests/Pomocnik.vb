@@ -104,6 +104,7 @@ Public Module Pomocnik
 
     ''' <summary>The company with one bank account, period 2020 and no reports.</summary>
     Public Sub CzystaFirma()
+        NaWatkuOkna(Sub() NowyForm1().Dispose()) ' the program's start creates dbo.JK_Stat
         Sql(Firma, "delete from CDN.ZapisyKB; delete from CDN.RaportyKB; delete from CDN.Rachunki; delete from CDN.SchematPlatnosci; " &
                    "delete from CDN.Konta; delete from CDN.OkresyObrach; delete from CDN.PracEtaty; delete from CDN.Pracownicy; delete from CDN.Kontrahenci where Knt_KntId <> 1; " &
                    "insert into CDN.Rachunki values (5, '12 1050 0086 1234-5678-9012-3456'); insert into CDN.OkresyObrach values (7, '2020')")
