@@ -103,6 +103,7 @@ Public Class Form1
                     ' single-byte text.
                     Dim reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(MyPlik, System.Text.Encoding.Default)
                     Dim Content As String = reader.ReadToEnd()
+                    reader.Close()
                     Dim Dane As String = Content.Trim()
                     'przeczytanie pliku
                     While InStr(Dane, ":20:") > 0 ' czy są jeszcze wyciągi do zbadania? 
@@ -151,10 +152,10 @@ Public Class Form1
                             ' Each pass parses one entry ending at its "~63" tag and then removes
                             ' it, so the loop ends when no complete entry is left.
                             While InStr(pom_Wyciag_Dane, ":61:") > 0 And InStr(pom_Wyciag_Dane, "~63") > 0 ' Czy są jeszcze nie przetworzone transakcje?(jeżeli nie zniknie to mam nważnie poprzerabiane)
+                                ' This is the position of the last character of "~63". If
+                                ' "~63" starts at 120, the entry spans characters 1 to 122.
+                                Dim Dlugosc_Transakcji As Int32 = InStr(pom_Wyciag_Dane, "~63") + 2 '2 to "~63"
                                 Try
-                                    ' This is the position of the last character of "~63". If
-                                    ' "~63" starts at 120, the entry spans characters 1 to 122.
-                                    Dim Dlugosc_Transakcji As Int32 = InStr(pom_Wyciag_Dane, "~63") + 2 '2 to "~63"
                                     Dim pom_Wyciag_Dane_Rozbiór As String = Mid(pom_Wyciag_Dane, 1, Dlugosc_Transakcji).Trim
                                     Dim pom_Wyciag_Transakcja_Element As New JK_ING_MT940_Transakcja_Element
                                     'rozbiór 
@@ -256,6 +257,7 @@ Public Class Form1
                                         pom_Wyciag_Dane_Rozbiór = Mid(pom_Wyciag_Dane_Rozbiór, InStr(pom_Wyciag_Dane_Rozbiór, "~62") + 3)
                                         ' The ~62 text, up to two characters before "~63", is
                                         ' appended to the second description part.
+                                        If IsNothing(pom_Wyciag_Transakcja_Element.Opis_Tranzakcji) Then pom_Wyciag_Transakcja_Element.Opis_Tranzakcji = {"", ""}
                                         pom_Wyciag_Transakcja_Element.Opis_Tranzakcji = {pom_Wyciag_Transakcja_Element.Opis_Tranzakcji(0), pom_Wyciag_Transakcja_Element.Opis_Tranzakcji(1) & Mid(pom_Wyciag_Dane_Rozbiór, 1, InStr(pom_Wyciag_Dane_Rozbiór, "~63") - 3).Trim}
                                     End If
                                     pom_Wyciag_Transakcja_Element.Dodatkowy_opis = (Wyciag_Pom.Trim)
@@ -267,6 +269,7 @@ Public Class Form1
                                 Catch ex As Exception
                                     module_jk_progres.JK_Progres_Ukryj(JK_Progres)
                                     JK_Komunikat(, , "Błąd", ex.Message, "")
+                                    pom_Wyciag_Dane = Mid(pom_Wyciag_Dane, Dlugosc_Transakcji + 3)
                                 End Try
                             End While
                             pom_Wyciag.DodajTransakcje(pom_Wyciag_Transakcja)
@@ -286,7 +289,6 @@ Public Class Form1
                         ' the next search finds the following statement.
                         If Dane.Length > 4 Then Dane = Mid(Dane, 4).Trim Else Dane = "" 'tylo w takim układzie znajdziemy kolejny wyciąg :60F:
                     End While
-                    reader.Close()
                     Button_Zapisz.Enabled = True
 
                     ' wszystkie wyciągi mam automatycznie rozparsowane i poukładane
@@ -336,6 +338,7 @@ Public Class Form1
                 Try
                     Dim reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(MyPlik, System.Text.Encoding.Default)
                     Dim Content As String = reader.ReadToEnd()
+                    reader.Close()
                     Dim Dane As String = Content.Trim()
                     'przeczytanie pliku
                     While InStr(Dane, ":20:") > 0 ' czy są jeszcze wyciągi do zbadania? 
@@ -382,8 +385,8 @@ Public Class Form1
                             ' Here an entry ends at the next ":61:" or, for the last one, at
                             ' ":62F:", so the loop needs ":62F:" to still be present.
                             While InStr(pom_Wyciag_Dane, ":61:") > 0 And InStr(pom_Wyciag_Dane, ":62F:") > 0 ' Czy są jeszcze nie przetworzone transakcje?(jeżeli nie zniknie to mam nważnie poprzerabiane)
+                                Dim Dlugosc_Transakcji As Int32
                                 Try
-                                    Dim Dlugosc_Transakcji As Int32
                                     If InStr(Mid(pom_Wyciag_Dane, 5), ":61:") > 0 Then
                                         Dlugosc_Transakcji = InStr(Mid(pom_Wyciag_Dane, 5), ":61:") + 7
                                     ElseIf InStr(pom_Wyciag_Dane, ":62F:") > 0 Then
@@ -498,6 +501,7 @@ Public Class Form1
                                 Catch ex As Exception
                                     JK_Bibliotekax_4.module_jk_progres.JK_Progres_Ukryj(JK_Progres)
                                     JK_Komunikat(, , "Błąd", ex.Message, "")
+                                    pom_Wyciag_Dane = Mid(pom_Wyciag_Dane, Dlugosc_Transakcji - 3)
                                 End Try
                             End While
                             pom_Wyciag.DodajTransakcje(pom_Wyciag_Transakcja)
@@ -511,7 +515,6 @@ Public Class Form1
                         __ING_Wyciagi.DodajWyciag(pom_Wyciag)
                         If Dane.Length > 4 Then Dane = Mid(Dane, 4).Trim Else Dane = "" 'tylo w takim układzie znajdziemy kolejny wyciąg :60F:
                     End While
-                    reader.Close()
                     Button_Zapisz.Enabled = True
 
                     ' wszystkie wyciągi mam automatycznie rozparsowane i poukładane
@@ -543,10 +546,10 @@ Public Class Form1
     Private Sub Zapisz_PLIK()
         Me.Enabled = False
         __INGMT940_Bazy = Nothing
-        For Each Wyciag In __ING_Wyciagi.Wyciagi
+        For Each Wyciag In If(__ING_Wyciagi.Wyciagi, {})
             ' pobieranie listy baz z wyciagów
-            For Each Transakcja In Wyciag.Transakcje
-                For Each Element In Transakcja.Elementy
+            For Each Transakcja In If(Wyciag.Transakcje, {})
+                For Each Element In If(Transakcja.Elementy, {})
                     ' Characters 4 to 6 of the bank reference name the target company. For
                     ' example, a reference "ABCXYZ..." groups the entry under "XYZ". Entries are
                     ' regrouped per company and per statement number, and the statement's
@@ -567,7 +570,7 @@ Public Class Form1
         Next
         ' rozpoczecie przenoszenia na podstawie zmiennych (struktur) pozyskanych z projektu erp asseco (TUTAJ NASTĘPUJĘ UZUPEŁNIANIE KART RACHUNKOWYCH.
         ComboBox_Bazy_Wielofirmowosc.SelectedIndex = -1
-        For Each Baza In __INGMT940_Bazy.Bazy
+        For Each Baza In If(__INGMT940_Bazy.Bazy, {})
             Dim __combo As Object = ComboBox_Bazy_Wielofirmowosc.Items
             Dim ero As Boolean = False
             For Each Wyr As String In __combo
@@ -723,7 +726,7 @@ Public Class Form1
                                     ' parts, joined by a line break, instead of the extra
                                     ' description.
                                     pomzapis.Podmiot = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_kntID = 1 ")
-                                    If Element.Opis_Tranzakcji.Length > 0 Then
+                                    If Not IsNothing(Element.Opis_Tranzakcji) AndAlso Element.Opis_Tranzakcji.Length > 0 Then
                                         pomzapis.Opis = Element.Opis_Tranzakcji(0).Trim
                                         If Element.Opis_Tranzakcji.Length > 1 Then
                                             pomzapis.Opis = pomzapis.Opis & vbCrLf & Element.Opis_Tranzakcji(1).Trim

@@ -29,6 +29,34 @@ Public Class RegulyTests
     End Sub
 
     <Fact>
+    Public Sub Parser_pomija_wpis_z_bledem_a_wpis_bez_32_33_wczytuje()
+        Dim s = Wyciag(Rachunek, "00001", "200131", {"C", "2,00", Ref1}, {"C", "1,00", Ref1}).Replace("1,00S051", "1,00N051")
+        Dim plik = Zapisz(NowyFolder(), "POLZEN.001", s.Remove(s.IndexOf("~32"), s.IndexOf("~38") - s.IndexOf("~32")))
+        Dim bledy As Integer = 0
+        Dim zamknij As Action(Of Form) = Nothing
+        zamknij = Sub(d)
+                      bledy += 1
+                      d.Close()
+                      Odpowiedz(zamknij)
+                      If bledy > 3 Then Throw New Exception("Parser wraca do tego samego wpisu")
+                  End Sub
+        NaWatkuOkna(Sub()
+                        Using f = NowyForm1()
+                            Odpowiedz(Sub(d)
+                                          WybierzPlik(d, plik)
+                                          Odpowiedz(zamknij)
+                                      End Sub)
+                            f.Button_Wczytaj.PerformClick()
+                            Assert.Equal(1, bledy)
+                            Assert.True(f.Button_Zapisz.Enabled)
+                            Dim e = Assert.Single(f.__ING_Wyciagi.Wyciagi(0).Transakcje(0).Elementy)
+                            Assert.Equal("2,00", e.Kwota)
+                            Assert.Equal({"", "Warszawa"}, e.Opis_Tranzakcji)
+                        End Using
+                    End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Anulowane_okno_pliku_nic_nie_wczytuje()
         NaWatkuOkna(Sub()
                         Using f = NowyForm1()
@@ -58,6 +86,16 @@ Public Class RegulyTests
         Assert.Equal({"20", "3", "Faktura 1,00"}, zapisy(0).ItemArray.Select(Function(o) o.ToString))
         Assert.Equal({"1", "1", "Jan Kowalski" & vbCrLf & "ul. Polna 1Warszawa"}, zapisy(1).ItemArray.Select(Function(o) o.ToString))
         Assert.Contains("#PBrak podmiotu z rachunkiem: 105001616123001999999999 zostanie użyty kontrahent !NIEOKREŚLONY!", StatusyBazy())
+    End Sub
+
+    <Fact>
+    Public Sub Import_pustego_pliku_wyciagu_bez_transakcji_i_wpisu_bez_opisu()
+        CzystaFirma()
+        Importuj("")
+        Dim s = Wyciag(Rachunek, "00001", "200131", {"C", "1,00", Ref1}, {"C", "2,00", Ref1})
+        Importuj(Wyciag(Rachunek, "00002", "200201"), s.Remove(s.IndexOf("~32"), s.IndexOf("~63") - s.IndexOf("~32")))
+        Assert.Equal({"1.00 Faktura 1,00", "2.00 Jan Kowalski" & vbCrLf & "ul. Polna 1Warszawa"},
+                     Sql(Firma, "select KwotaKierunkowa, Opis from CDN.ZapisyKB order by BZp_BZpID").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString))
     End Sub
 
     <Fact>
