@@ -110,7 +110,9 @@ Public Class Form1
                         ' obcinam do pierwszego wystąpienia :20:
                         'Abs. historii: gdy mam saldo otwarcia wyrzucone to omijam je w efekcie zapisywania wyciagu (nie zapiszę historycznych wyciągów, tylko ostatni)
                         Dane = Mid(Dane, InStr(Dane, ":20:")) ' Od pierwszego wystąpienia (poszczególne wyciągi)
-                        Dim Wyciag_Dane As String = Dane ' pobranie danych do przetwarzania
+                        ' Only this statement, up to the next ":20:", so a statement without entries
+                        ' does not take the entries and balance of the next one.
+                        Dim Wyciag_Dane As String = Mid(Dane, 1, IIf(InStr(4, Dane, ":20:") > 0, InStr(4, Dane, ":20:") - 1, Len(Dane))) ' pobranie danych do przetwarzania
                         Dim Wyciag_Przetwarzany As Boolean = False ' jeżeli pozytywnie przejdzie przetwarzanie to ustawiam na "True", wysiągów jest sporo więc traktuję je z szacunkiem (noooo, chyba, że jest ich ponad 100)
                         Dim pom_Wyciag As New JK_ING_MT940_Wyciag ' wyciąg przepakowany
                         ' OBCIĘCIE NAGŁÓWKA (w tym saldo otwaracia)
@@ -345,7 +347,9 @@ Public Class Form1
                         ' obcinam do pierwszego wystąpienia :20:
                         'Abs. historii: gdy mam saldo otwarcia wyrzucone to omijam je w efekcie zapisywania wyciagu (nie zapiszę historycznych wyciągów, tylko ostatni)
                         Dane = Mid(Dane, InStr(Dane, ":20:")) ' Od pierwszego wystąpienia (poszczególne wyciągi)
-                        Dim Wyciag_Dane As String = Dane ' pobranie danych do przetwarzania
+                        ' Only this statement, up to the next ":20:", so a statement without entries
+                        ' does not take the entries and balance of the next one.
+                        Dim Wyciag_Dane As String = Mid(Dane, 1, IIf(InStr(4, Dane, ":20:") > 0, InStr(4, Dane, ":20:") - 1, Len(Dane))) ' pobranie danych do przetwarzania
                         Dim Wyciag_Przetwarzany As Boolean = False ' jeżeli pozytywnie przejdzie przetwarzanie to ustawiam na "True", wysiągów jest sporo więc traktuję je z szacunkiem (noooo, chyba, że jest ich ponad 100)
                         Dim pom_Wyciag As New JK_ING_MT940_Wyciag ' wyciąg przepakowany
                         ' OBCIĘCIE NAGŁÓWKA (w tym saldo otwaracia)
@@ -552,14 +556,13 @@ Public Class Form1
                 For Each Element In If(Transakcja.Elementy, {})
                     ' Characters 4 to 6 of the bank reference name the target company. For
                     ' example, a reference "ABCXYZ..." groups the entry under "XYZ". Entries are
-                    ' regrouped per company and per statement number, and the statement's
+                    ' regrouped per company and per statement, and the statement's
                     ' transactions are flattened into one element list.
                     Dim pId_Baza As Int32 = __INGMT940_Bazy.SzukajBaze(Mid(Element.Referencje_banku, 4, 3))
                     If pId_Baza = -1 Then pId_Baza = __INGMT940_Bazy.DodajBaze(New JK_INGMT940_Baza With {.Nazwa = (Mid(Element.Referencje_banku, 4, 3))})
-                    Dim pId_Wyciag As Int32 = __INGMT940_Bazy.Bazy(pId_Baza).SzukajWyciag(Wyciag.Numer_Wyciągu)
-                    ' Statements are keyed by number only. Statements from different accounts with
-                    ' the same number share one entry, which keeps the account and date of the
-                    ' first one added.
+                    Dim pId_Wyciag As Int32 = __INGMT940_Bazy.Bazy(pId_Baza).SzukajWyciag(Wyciag.Numer_Wyciągu, Wyciag.Numer_Rachunku, Wyciag.Data_Wyciagu)
+                    ' Statements are keyed by number, account and date, so statements of different
+                    ' accounts or years with the same number get their own reports.
                     If pId_Wyciag = -1 Then pId_Wyciag = __INGMT940_Bazy.Bazy(pId_Baza).DodajWyciag(New JK_INGMT940_Wyciag With {.Numer_Wyciągu = Wyciag.Numer_Wyciągu, .Numer_Rachunku = Wyciag.Numer_Rachunku, .Data_Wyciagu = Wyciag.Data_Wyciagu})
                     ' Bazy(pId_Baza) is an array element, so DodajWyciag and DodajElement change
                     ' the stored structure in place. Copying it to a local variable first would
@@ -906,12 +909,12 @@ Public Class Form1
             End Try
             Return pId
         End Function
-        Public Function SzukajWyciag(ByVal Numer_Wyciągu As String) As Int32
+        Public Function SzukajWyciag(ByVal Numer_Wyciągu As String, ByVal Numer_Rachunku As String, ByVal Data_Wyciagu As String) As Int32
             Dim pId As Int32 = -1
             Try
                 If Not IsNothing(Wyciagi) Then
                     For i As Int32 = 0 To Wyciagi.Length - 1
-                        If Wyciagi(i).Numer_Wyciągu = Numer_Wyciągu Then
+                        If Wyciagi(i).Numer_Wyciągu = Numer_Wyciągu And Wyciagi(i).Numer_Rachunku = Numer_Rachunku And Wyciagi(i).Data_Wyciagu = Data_Wyciagu Then
                             pId = i
                             Exit Try
                         End If

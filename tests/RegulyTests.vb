@@ -71,7 +71,8 @@ Public Class RegulyTests
     <Fact>
     Public Sub Wpisy_grupowane_po_firmie_a_firma_spoza_listy_zglaszana()
         CzystaFirma()
-        Importuj(Wyciag(Rachunek, "00001", "200131", {"C", "1,00", Ref1}, {"C", "2,00", "00001ABC//123002100000042"}))
+        Importuj(Wyciag(Rachunek, "00001", "200131", {"C", "1,00", Ref1}, {"C", "2,00", "00001ABC//123002100000042"}),
+                 Wyciag("99105000861234567890123456", "00001", "200131", {"C", "3,00", Ref1}))
         Assert.Equal({"1.00"}, Sql(Firma, "select KwotaKierunkowa from CDN.ZapisyKB").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
         Assert.Contains("#CNie znalazłem bazy: CDN_002...", StatusyBazy())
     End Sub
@@ -92,8 +93,9 @@ Public Class RegulyTests
     Public Sub Import_pustego_pliku_wyciagu_bez_transakcji_i_wpisu_bez_opisu()
         CzystaFirma()
         Importuj("")
-        Dim s = Wyciag(Rachunek, "00001", "200131", {"C", "1,00", Ref1}, {"C", "2,00", Ref1})
-        Importuj(Wyciag(Rachunek, "00002", "200201"), s.Remove(s.IndexOf("~32"), s.IndexOf("~63") - s.IndexOf("~32")))
+        Dim s = Wyciag(Rachunek, "00002", "200201", {"C", "1,00", Ref1}, {"C", "2,00", Ref1})
+        Importuj(Wyciag(Rachunek, "00001", "200131"), s.Remove(s.IndexOf("~32"), s.IndexOf("~63") - s.IndexOf("~32")), Wyciag(Rachunek, "00003", "200202"))
+        Assert.Equal("00002", Sql(Firma, "select NumerObcy from CDN.RaportyKB").Rows(0)(0))
         Assert.Equal({"1.00 Faktura 1,00", "2.00 Jan Kowalski" & vbCrLf & "ul. Polna 1Warszawa"},
                      Sql(Firma, "select KwotaKierunkowa, Opis from CDN.ZapisyKB order by BZp_BZpID").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " " & r(1).ToString))
     End Sub
