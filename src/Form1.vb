@@ -574,9 +574,8 @@ Public Class Form1
         ' rozpoczecie przenoszenia na podstawie zmiennych (struktur) pozyskanych z projektu erp asseco (TUTAJ NASTĘPUJĘ UZUPEŁNIANIE KART RACHUNKOWYCH.
         ComboBox_Bazy_Wielofirmowosc.SelectedIndex = -1
         For Each Baza In If(__INGMT940_Bazy.Bazy, {})
-            Dim __combo As Object = ComboBox_Bazy_Wielofirmowosc.Items
-            Dim ero As Boolean = False
-            For Each Wyr As String In __combo
+            Dim Baza_Znaleziona As Boolean = False
+            For Each Wyr As String In ComboBox_Bazy_Wielofirmowosc.Items
                 ' This is a prefix match. The item's first part is upper-cased and cut to the
                 ' name's length, then compared with the upper-cased name, so "XYZ" matches
                 ' "XYZ_FIRMA;CDN_XYZ". The first matching item wins.
@@ -586,13 +585,13 @@ Public Class Form1
                     ' Tabela_Select for this company runs on that connection. The switch happens
                     ' only when _Licencja_WersjaNr is greater than 1.
                     ComboBox_Bazy_Wielofirmowosc.Text = Wyr
-                    ero = True
+                    Baza_Znaleziona = True
                     Exit For
                 Else
                     Module_JK_Funkcje.oo()
                 End If
             Next
-            If ero Then
+            If Baza_Znaleziona Then
                 If JK_Bibliotekax_4.JK_Module_Optima.JK_CDN_Logowanie_OPT("KB", ComboBox_Bazy_Wielofirmowosc, New CDNBase.ApplicationClass, JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Login, False, Nothing, False) Then
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#Z      Baza: " & ComboBox_Bazy_Wielofirmowosc.Text.Split(";")(0), False, "", False, False)
 
@@ -620,13 +619,13 @@ Public Class Form1
         If ComboBox_Rejestr.Text = "ING (MT940)" Then
             If pom_Baza.Wyciagi.Length > 0 Then  ' rozpoczynam generowanie wyciagów na podstawie bazy
                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, "#C", "") & "Liczba wyciągów do przeniesienia: " & pom_Baza.Wyciagi.Length & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " - wersja DEMO przenosi 1 wyciąg.", ""), False, "", False, False)
-                Dim Test_Str As Int32 = 0
-                Dim Test_pom As Int32 = pom_Baza.Wyciagi.Length
+                Dim Licznik As Int32 = 0
+                Dim Liczba_Wszystkich As Int32 = pom_Baza.Wyciagi.Length
                 For Each Wyciag In pom_Baza.Wyciagi
-                    Test_Str = Test_Str + 1
+                    Licznik = Licznik + 1
                     Try
-                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & Test_Str & " z " & Test_pom & " ) Generuję raport dla wyciągu (" & Mid(Wyciag.Numer_Rachunku, 4) & ") nr: " & Wyciag.Numer_Wyciągu & " z dnia: 20" & Mid(Wyciag.Data_Wyciagu, 1, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 3, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 5, 2), False, "", False, False)
-                        TSL_Status.Text = "(" & Test_Str & " z " & Test_pom & " ) Generuję raport dla wyciągu nr: " & Wyciag.Numer_Wyciągu & " z dnia: 20" & Mid(Wyciag.Data_Wyciagu, 1, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 3, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 5, 2)
+                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & Licznik & " z " & Liczba_Wszystkich & " ) Generuję raport dla wyciągu (" & Mid(Wyciag.Numer_Rachunku, 4) & ") nr: " & Wyciag.Numer_Wyciągu & " z dnia: 20" & Mid(Wyciag.Data_Wyciagu, 1, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 3, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 5, 2), False, "", False, False)
+                        TSL_Status.Text = "(" & Licznik & " z " & Liczba_Wszystkich & " ) Generuję raport dla wyciągu nr: " & Wyciag.Numer_Wyciągu & " z dnia: 20" & Mid(Wyciag.Data_Wyciagu, 1, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 3, 2) & "-" & Mid(Wyciag.Data_Wyciagu, 5, 2)
                         My.Application.DoEvents()
                         ' Each statement gets a new session; the report and its entries are
                         ' created and saved through it.
@@ -634,9 +633,9 @@ Public Class Form1
                         ' The bank account is found by its number with hyphens and spaces removed,
                         ' compared with the statement account from its 4th character on. For
                         ' example, "XYZ123..." is looked up as "123...".
-                        Dim __Bankxx As Object = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Rachunki").Item("replace(replace(BRa_RachunekNr,'-',''),' ','') = '" & Mid(Wyciag.Numer_Rachunku, 4).Trim.Replace("'", "''") & "'")
+                        Dim __Rachunek As Object = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Rachunki").Item("replace(replace(BRa_RachunekNr,'-',''),' ','') = '" & Mid(Wyciag.Numer_Rachunku, 4).Trim.Replace("'", "''") & "'")
                         Dim NraportKB As OP_KASBOLib.RaportKBClass = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.RaportyKB").AddNew
-                        NraportKB.Rachunek = __Bankxx
+                        NraportKB.Rachunek = __Rachunek
                         ' The statement date YYMMDD becomes "20YY-MM-DD", so "200131" gives
                         ' 2020-01-31. The report opens and closes on that day and stays open
                         ' (Zamkniety = 0).
@@ -676,8 +675,8 @@ Public Class Form1
         If ComboBox_Rejestr.Text = "ING (MT940)" Then
             If pom_Wyciag.Elementy.Length > 0 Then  ' rozpoczynam generowanie wyciagów na podstawie bazy
                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Liczba zapisów do przeniesienia: " & pom_Wyciag.Elementy.Length, False, "", False, False)
-                Dim Test_Str As Int32 = 0
-                Dim Test_pom As Int32 = pom_Wyciag.Elementy.Length
+                Dim Licznik As Int32 = 0
+                Dim Liczba_Wszystkich As Int32 = pom_Wyciag.Elementy.Length
                 ' Both definitions are looked up once per statement: KP is used for credits, KW
                 ' for everything else.
                 Dim __DefinicjaDokumentuKP As Object = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KP'")        ' pola w raporcie zapis KB (wpłata '1', wypłata -1)
@@ -687,9 +686,9 @@ Public Class Form1
                 ' Dodaj_Raporty.
                 Try
                     For Each Element As JK_ING_MT940_Transakcja_Element In pom_Wyciag.Elementy
-                        Test_Str = Test_Str + 1
-                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & Test_Str & " z " & Test_pom & " ) Generuję zapisy dla raportu " & RaportKB.Name & " numer wyciągu " & RaportKB.NumerObcy, False, "", False, False)
-                        TSL_Status.Text = "(" & Test_Str & " z " & Test_pom & " ) Generuję zapisy dla raportu " & RaportKB.Name & " numer wyciągu " & RaportKB.NumerObcy
+                        Licznik = Licznik + 1
+                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & Licznik & " z " & Liczba_Wszystkich & " ) Generuję zapisy dla raportu " & RaportKB.Name & " numer wyciągu " & RaportKB.NumerObcy, False, "", False, False)
+                        TSL_Status.Text = "(" & Licznik & " z " & Liczba_Wszystkich & " ) Generuję zapisy dla raportu " & RaportKB.Name & " numer wyciągu " & RaportKB.NumerObcy
                         My.Application.DoEvents()
                         ' dodawanie wpisów
                         Dim pomzapis As OP_KASBOLib.ZapisKB = RaportKB.ZapisyKB.AddNew
@@ -701,19 +700,19 @@ Public Class Form1
                         ' reference, e.g. "10500161" & "6" & reference. It is compared with
                         ' SPL_RachunekNr0 from its third character on, so the first two characters
                         ' of the stored number are never matched.
-                        Dim A As String = Numer_rachunku_sekcja_B & Numer_rachunku_sekcja_C & Element.Referencje_banku.Trim
-                        Dim test_dt As DataTable = Tabela_Select("SPL_PodmiotID, SPL_RachunekNr0", "CDN.SchematPlatnosci", "  (substring(SPL_RachunekNr0,3,51) = N'" & A.Replace("'", "''") & "')", "", False, 0)
-                        If A.Trim <> "" Then
+                        Dim Klucz_Rachunku As String = Numer_rachunku_sekcja_B & Numer_rachunku_sekcja_C & Element.Referencje_banku.Trim
+                        Dim MyDT_Platnik As DataTable = Tabela_Select("SPL_PodmiotID, SPL_RachunekNr0", "CDN.SchematPlatnosci", "  (substring(SPL_RachunekNr0,3,51) = N'" & Klucz_Rachunku.Replace("'", "''") & "')", "", False, 0)
+                        If Klucz_Rachunku.Trim <> "" Then
                             Try
-                                ' The payer id is tried first as a contractor. If test_dt has no
-                                ' row, Rows(0) raises, and the Catch below retries the id as an
+                                ' The payer id is tried first as a contractor. If MyDT_Platnik has
+                                ' no row, Rows(0) raises, and the Catch below retries the id as an
                                 ' employee.
-                                pomzapis.Podmiot = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_kntID = " & test_dt.Rows(0).Item("SPL_PodmiotID"))
-                                pomzapis.RachunekNr = test_dt.Rows(0).Item("SPL_RachunekNr0")
+                                pomzapis.Podmiot = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_kntID = " & MyDT_Platnik.Rows(0).Item("SPL_PodmiotID"))
+                                pomzapis.RachunekNr = MyDT_Platnik.Rows(0).Item("SPL_RachunekNr0")
                                 pomzapis.Opis = Element.Dodatkowy_opis.Trim
                             Catch ex As Exception
                                 Try
-                                    Dim MyDT_Pracownik As DataTable = Tabela_Select("PRE_PraId", "CDN.PracEtaty", "(PRE_PreId = " & test_dt.Rows(0).Item("SPL_PodmiotID") & ")", "", False, 0)
+                                    Dim MyDT_Pracownik As DataTable = Tabela_Select("PRE_PraId", "CDN.PracEtaty", "(PRE_PreId = " & MyDT_Platnik.Rows(0).Item("SPL_PodmiotID") & ")", "", False, 0)
                                     ' The etat id is mapped to the employee id through
                                     ' CDN.PracEtaty. The entry then gets the history record whose
                                     ' Pre_dataDo is 2999-12-31.
@@ -723,7 +722,7 @@ Public Class Form1
                                     pomzapis.Podmiot = __Historia
                                     pomzapis.Opis = Element.Dodatkowy_opis.Trim
                                 Catch exx As Exception
-                                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#PBrak podmiotu z rachunkiem: " & A & " zostanie użyty kontrahent !NIEOKREŚLONY!", False, "", False, False)
+                                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#PBrak podmiotu z rachunkiem: " & Klucz_Rachunku & " zostanie użyty kontrahent !NIEOKREŚLONY!", False, "", False, False)
                                     ' Last resort is the contractor with id 1, reported as
                                     ' !NIEOKREŚLONY!. The description then comes from the ~32/~33
                                     ' parts, joined by a line break, instead of the extra
@@ -758,7 +757,7 @@ Public Class Form1
                             ' A contra account is set only when the account-key lookup found a
                             ' payer row, so entries booked under the last-resort contractor get
                             ' none.
-                            If test_dt.Rows.Count > 0 Then
+                            If MyDT_Platnik.Rows.Count > 0 Then
                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis_Debug("#S     cała referencja banku: " & Element.Referencje_banku.Trim, False, "", False)
                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis_Debug("#S     referencja banku (7 znak): " & Mid(Element.Referencje_banku.Trim, 7, 1), False, "", False)
                                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis_Debug("#S     konto do odszukania: 202-" & IIf(Mid(Element.Referencje_banku.Trim, 7, 1) = Referencja_Dla_Konta, 1, 2), False, "", False)
@@ -768,7 +767,7 @@ Public Class Form1
                                 ' "XXXXXX1..." looks for "202-1...". Only accounts of dictionary
                                 ' type 1 for the matched payer in the chosen period count, and the
                                 ' first row wins.
-                                Dim MyDT As DataTable = Tabela_Select("Acc_Numer", "CDN.Konta", "(substring( Acc_Numer ,1 ,5) = '202-" & IIf(Mid(Element.Referencje_banku.Trim, 7, 1) = Referencja_Dla_Konta, 1, 2) & "' ) and (Acc_SlownikTyp = 1) AND (Acc_SlownikId = " & test_dt.Rows(0).Item("SPL_PodmiotID") & ") AND (Acc_OObId = " & _Acc_OObId & ")", "", False, 0)
+                                Dim MyDT As DataTable = Tabela_Select("Acc_Numer", "CDN.Konta", "(substring( Acc_Numer ,1 ,5) = '202-" & IIf(Mid(Element.Referencje_banku.Trim, 7, 1) = Referencja_Dla_Konta, 1, 2) & "' ) and (Acc_SlownikTyp = 1) AND (Acc_SlownikId = " & MyDT_Platnik.Rows(0).Item("SPL_PodmiotID") & ") AND (Acc_OObId = " & _Acc_OObId & ")", "", False, 0)
                                 If MyDT.Rows.Count > 0 Then
                                     pomzapis.KontoPrzeciwstawne = MyDT.Rows(0).Item("Acc_Numer").ToString.Trim
                                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#NUstawiono konto przeciwstawne: " & pomzapis.KontoPrzeciwstawne, False, "", False, False)
@@ -801,11 +800,11 @@ Public Class Form1
         If JK_Bibliotekax_4.Module_JK_Licencja._Licencja_WersjaNr > 1 Then
             Try
                 If ComboBox_Bazy_Wielofirmowosc.SelectedIndex > -1 Then
-                    Dim pomx As String() = ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
+                    Dim pom_Pozycja As String() = ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
                     ' Items have the form "name;database", and the part after ";" becomes Initial
                     ' Catalog. Login uses integrated security or the SQL user, per
                     ' _Serwer_Integrated_Security.
-                    Dim constr As String = "Data Source=" & _Serwer & ";Initial Catalog=" & pomx(1) & ";" & IIf(_Serwer_Integrated_Security, "Integrated Security=True", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
+                    Dim constr As String = "Data Source=" & _Serwer & ";Initial Catalog=" & pom_Pozycja(1) & ";" & IIf(_Serwer_Integrated_Security, "Integrated Security=True", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
                     Try
                         ' Close errors are ignored, e.g. when no connection was opened yet.
                         Connection_Baza.Close()
