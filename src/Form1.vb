@@ -46,8 +46,8 @@ Public Class Form1
 
         ' Spaces and hyphens are removed so sections B and C can be joined directly into the
         ' account key in Dodaj_Zapisy.
-        Numer_rachunku_sekcja_B = JK_Rejestry.Rejestr_Odczytaj("Numer rachunku sekcja B (8 cyfr)", False).ToString.Trim.Replace(" ", "").Replace("-", "")
-        Numer_rachunku_sekcja_C = JK_Rejestry.Rejestr_Odczytaj("Numer rachunku sekcja C (pierwsza cyfra)", False).ToString.Trim.Replace(" ", "").Replace("-", "")
+        Numer_rachunku_sekcja_B = JK_Rejestry.Rejestr_Odczytaj("Numer rachunku sekcja B (8 cyfr)", False).Trim.Replace(" ", "").Replace("-", "")
+        Numer_rachunku_sekcja_C = JK_Rejestry.Rejestr_Odczytaj("Numer rachunku sekcja C (pierwsza cyfra)", False).Trim.Replace(" ", "").Replace("-", "")
         ' This is compared untrimmed with a single character, the 7th of the bank reference, to
         ' choose 202-1 or 202-2.
         Referencja_Dla_Konta = JK_Rejestry.Rejestr_Odczytaj("Fragment konta zależny od cyfry", False)
@@ -262,7 +262,7 @@ Public Class Form1
                                         If IsNothing(pom_Wyciag_Transakcja_Element.Opis_Tranzakcji) Then pom_Wyciag_Transakcja_Element.Opis_Tranzakcji = {"", ""}
                                         pom_Wyciag_Transakcja_Element.Opis_Tranzakcji = {pom_Wyciag_Transakcja_Element.Opis_Tranzakcji(0), pom_Wyciag_Transakcja_Element.Opis_Tranzakcji(1) & Mid(pom_Wyciag_Dane_Rozbiór, 1, InStr(pom_Wyciag_Dane_Rozbiór, "~63") - 3).Trim}
                                     End If
-                                    pom_Wyciag_Transakcja_Element.Dodatkowy_opis = (Wyciag_Pom.Trim)
+                                    pom_Wyciag_Transakcja_Element.Dodatkowy_opis = Wyciag_Pom.Trim
                                     pom_Wyciag_Transakcja.DodajTransakcjaElementy(pom_Wyciag_Transakcja_Element)
                                     ' This drops the parsed entry through "~63" plus the two
                                     ' characters after it. With Dlugosc_Transakcji 122, the rest
@@ -499,7 +499,7 @@ Public Class Form1
                                         ' subfields above.
                                         pom_Wyciag_Transakcja_Element.Rachunek_Klienta = Mid(pom_Wyciag_Dane_Rozbiór, 1, IIf(InStr(pom_Wyciag_Dane_Rozbiór, "^") > 0, InStr(pom_Wyciag_Dane_Rozbiór, "^"), IIf(InStr(pom_Wyciag_Dane_Rozbiór, ":61:") > 0, InStr(pom_Wyciag_Dane_Rozbiór, ":61:"), IIf(InStr(pom_Wyciag_Dane_Rozbiór, ":62F:") > 0, InStr(pom_Wyciag_Dane_Rozbiór, ":62F:"), 100000))) - 1)
                                     End If
-                                    pom_Wyciag_Transakcja_Element.Dodatkowy_opis = (Wyciag_Pom.Trim)
+                                    pom_Wyciag_Transakcja_Element.Dodatkowy_opis = Wyciag_Pom.Trim
                                     pom_Wyciag_Transakcja.DodajTransakcjaElementy(pom_Wyciag_Transakcja_Element)
                                     If pom_Wyciag_Dane.Length > 4 Then pom_Wyciag_Dane = Mid(pom_Wyciag_Dane, Dlugosc_Transakcji - 3)
                                 Catch ex As Exception
@@ -559,7 +559,7 @@ Public Class Form1
                     ' regrouped per company and per statement, and the statement's
                     ' transactions are flattened into one element list.
                     Dim pId_Baza As Int32 = __INGMT940_Bazy.SzukajBaze(Mid(Element.Referencje_banku, 4, 3))
-                    If pId_Baza = -1 Then pId_Baza = __INGMT940_Bazy.DodajBaze(New JK_INGMT940_Baza With {.Nazwa = (Mid(Element.Referencje_banku, 4, 3))})
+                    If pId_Baza = -1 Then pId_Baza = __INGMT940_Bazy.DodajBaze(New JK_INGMT940_Baza With {.Nazwa = Mid(Element.Referencje_banku, 4, 3)})
                     Dim pId_Wyciag As Int32 = __INGMT940_Bazy.Bazy(pId_Baza).SzukajWyciag(Wyciag.Numer_Wyciągu, Wyciag.Numer_Rachunku, Wyciag.Data_Wyciagu)
                     ' Statements are keyed by number, account and date, so statements of different
                     ' accounts or years with the same number get their own reports.
@@ -596,7 +596,7 @@ Public Class Form1
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#Z      Baza: " & ComboBox_Bazy_Wielofirmowosc.Text.Split(";")(0), False, "", False, False)
 
                     ' pobranie id okresu obrachunkowego
-                    Dim MyDT_OOB As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("OOb_OObID", "CDN.OkresyObrach", "(OOb_Symbol = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Symbol okresu obrachunkowego", False).ToString.Trim.Replace("'", "''") & "')", "", False, 0)
+                    Dim MyDT_OOB As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("OOb_OObID", "CDN.OkresyObrach", "(OOb_Symbol = '" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Symbol okresu obrachunkowego", False).Trim.Replace("'", "''") & "')", "", False, 0)
                     If MyDT_OOB.Rows.Count > 0 Then
                         _Acc_OObId = MyDT_OOB.Rows(0).Item("OOb_OObID")
                     Else
@@ -750,7 +750,7 @@ Public Class Form1
                         ' CDbl parses with the current culture. The dot-to-comma swap lets
                         ' "1234.56" read as 1234,56 where the decimal separator is a comma, and
                         ' amounts already written with a comma pass unchanged.
-                        pomzapis.KwotaKierunkowa = CDbl(Element.Kwota.ToString.Replace(".", ","))
+                        pomzapis.KwotaKierunkowa = CDbl(Element.Kwota.Replace(".", ","))
 
                         ' przeniesienie Konta przeciwstawnego
                         If _Acc_OObId > -1 Then ' przepisuję tylko okresy obrachunkowe, które znajdzie automatyka
