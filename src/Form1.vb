@@ -933,7 +933,7 @@ Public Class Form1
     End Structure
     ''' <summary>
     ''' A statement grouped for one company: elements from all its transactions, keyed by
-    ''' Numer_Wyciągu.
+    ''' Numer_Wyciągu, Numer_Rachunku and Data_Wyciagu.
     ''' </summary>
     Public Structure JK_INGMT940_Wyciag
         Public Data_Wyciagu As String
